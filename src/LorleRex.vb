@@ -60,8 +60,8 @@ Public Class LorleRex
             license_SGBD_DB = ""
         End If
 
-        If slLicense(LICENSE_COMPANY_NAME) IsNot Nothing Then
-            license_Company_Name = slLicense(LICENSE_COMPANY_NAME)
+        If slLicense(LorleRex.LICENSE_COMPANY_NAME) IsNot Nothing Then
+            license_Company_Name = slLicense(LorleRex.LICENSE_COMPANY_NAME)
         Else
             license_Company_Name = ""
         End If
