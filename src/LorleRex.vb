@@ -147,7 +147,7 @@ Public Class LorleRex
 
         des.Key = Chiave
         des.IV = Vettore
-        inputByteArray = des.CreateEncryptor.TransformFinalBlock(utf8.GetBytes(sParametro), 0, sParametro.Length)
+        inputByteArray = des.CreateEncryptor.TransformFinalBlock(utf8.GetBytes(sParametro), 0, utf8.GetByteCount(sParametro))
 
         For s = 0 To UBound(inputByteArray)
             SEncry = SEncry & Uri.HexEscape(ChrW(inputByteArray(s)))

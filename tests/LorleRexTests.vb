@@ -49,4 +49,9 @@ Public Class LorleRexTests
         Assert.Throws(Of SerializationException)(Sub() LorleRex.GetLicense(license))
     End Sub
 
+    <Fact>
+    Public Sub CryptEncryptsEveryUtf8Byte()
+        Assert.Equal("%7B%B4%11%30%BA%68%C7%61", LorleRex.Crypt(Key, Key, "è"))
+    End Sub
+
 End Class
