@@ -121,7 +121,7 @@ Public Class LorleRex
 
         des.Key = Chiave
         des.IV = Vettore
-        inputByteArray = des.CreateDecryptor.TransformFinalBlock(arValoriHexCriptati, CType(0, Integer), arValoriHexCriptati.Length)
+        inputByteArray = des.CreateDecryptor.TransformFinalBlock(arValoriHexCriptati, 0, arValoriHexCriptati.Length)
         Return utf8.GetString(inputByteArray)
 
     End Function
